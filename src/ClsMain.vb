@@ -274,6 +274,8 @@ Public Class ClsMain
             strResult = IO.Path.GetFileName(strLocalUpdateFilePath)
             If strResult.Contains(".zip") Then strResult = strResult.Replace(".zip", ".upd")
             subValidateUpdateFile(strLocalUpdateFilePath)
+            Dim strExpireMessage As String = funValidateExpireUpdate(APP_FULL_DIR, strResult)
+            If strExpireMessage <> "" Then Throw New Exception(strExpireMessage)
             ClsIO.subDeleteFile(TS_UPDATES_FULL_PATH & "\" & strResult)
             ClsIO.subCopyFile(strLocalUpdateFilePath, TS_UPDATES_FULL_PATH & "\" & strResult, True)
         End If

@@ -11,12 +11,12 @@ Public Class JSharpStrategy
     ''' Walks the java.util.zip enumeration into a .NET list so callers can use For Each; entries
     ''' keep the archive's own order.
     ''' </summary>
-    Private Function GetAllZipEntries(ByVal zipf As java.util.zip.ZipFile) As List(Of ZipEntry)
-        GetAllZipEntries = New List(Of ZipEntry)
+    Private Function GetAllZipEntries(ByVal zipf As java.util.zip.ZipFile) As List(Of java.util.zip.ZipEntry)
+        GetAllZipEntries = New List(Of java.util.zip.ZipEntry)
         Dim zipEnum As java.util.Enumeration = zipf.entries()
-        Dim zes As ZipEntry
+        Dim zes As java.util.zip.ZipEntry
         While zipEnum.hasMoreElements
-            zes = CType(zipEnum.nextElement(), ZipEntry)
+            zes = CType(zipEnum.nextElement(), java.util.zip.ZipEntry)
             GetAllZipEntries.Add(zes)
         End While
     End Function
@@ -50,7 +50,7 @@ Public Class JSharpStrategy
             Dim inp As FileInputStream = Nothing
             inp = New FileInputStream(SourceFilePath)
 
-            Dim ze As New ZipEntry(SourceFilePath)
+            Dim ze As New java.util.zip.ZipEntry(SourceFilePath)
             out.putNextEntry(ze)
 
             ' VB bounds are inclusive, so this is 1025 sbytes. The Java read returns -1 at end of
@@ -102,7 +102,7 @@ Public Class JSharpStrategy
                 FilePath = CType(SourceFiles(i), String)
                 inp = New FileInputStream(FilePath)
 
-                Dim ze As New ZipEntry(FilePath.Replace(SourceRootPath, String.Empty).Substring(1))
+                Dim ze As New java.util.zip.ZipEntry(FilePath.Replace(SourceRootPath, String.Empty).Substring(1))
                 out.putNextEntry(ze)
 
                 Dim RdBuf(1024) As SByte
@@ -155,10 +155,10 @@ Public Class JSharpStrategy
     ''' </summary>
     Private Sub DecompressToFolder(ByVal sourceZipFile As String, ByVal targetFolder As String)
         Try
-            Dim zf As New ZipFile(sourceZipFile)
-            Dim entries As List(Of ZipEntry) = GetAllZipEntries(zf)
+            Dim zf As New java.util.zip.ZipFile(sourceZipFile)
+            Dim entries As List(Of java.util.zip.ZipEntry) = GetAllZipEntries(zf)
 
-            For Each ze As ZipEntry In entries
+            For Each ze As java.util.zip.ZipEntry In entries
                 If ze.isDirectory Then
                     Continue For
                 End If
@@ -213,10 +213,10 @@ Public Class JSharpStrategy
     ''' </summary>
     Private Sub DecompressToFile(ByVal sourceZipFile As String, ByVal targetFile As String)
         Try
-            Dim zf As New ZipFile(sourceZipFile)
-            Dim entries As List(Of ZipEntry) = GetAllZipEntries(zf)
+            Dim zf As New java.util.zip.ZipFile(sourceZipFile)
+            Dim entries As List(Of java.util.zip.ZipEntry) = GetAllZipEntries(zf)
 
-            For Each ze As ZipEntry In entries
+            For Each ze As java.util.zip.ZipEntry In entries
                 If ze.isDirectory Then
                     Continue For
                 End If

@@ -176,10 +176,10 @@ Public Class ZipStrategy
             Dim objTo As Folder = objShell.NameSpace(targetFolder)
             Dim objItems As FolderItems = objFrom.Items
             objTo.CopyHere(objItems, bytOption)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(objFrom)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(objTo)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(objItems)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(objShell)
+            If System.Runtime.InteropServices.Marshal.IsComObject(objFrom) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objFrom)
+            If System.Runtime.InteropServices.Marshal.IsComObject(objTo) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objTo)
+            If System.Runtime.InteropServices.Marshal.IsComObject(objItems) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objItems)
+            If System.Runtime.InteropServices.Marshal.IsComObject(objShell) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objShell)
             objFrom = Nothing
             objTo = Nothing
             objItems = Nothing
