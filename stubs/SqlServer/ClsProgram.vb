@@ -8,19 +8,10 @@ Public Class ClsProgram
         strDataFolder = Path.GetFullPath(If(args.Length > 0, args(0), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data")))
         Dim intPort = If(args.Length > 1, CInt(args(1)), 1433)
         Directory.CreateDirectory(strDataFolder)
-        ' 127.0.0.1, and this machine's own IPv4 addresses, which a bare machine name reaches under Mono
-        Dim lstAddresses As New List(Of IPAddress) From {IPAddress.Loopback}
-        For Each objAddress In Dns.GetHostAddresses(Dns.GetHostName())
-            If objAddress.AddressFamily = AddressFamily.InterNetwork AndAlso Not lstAddresses.Contains(objAddress) Then lstAddresses.Add(objAddress)
-        Next
-        For Each objAddress In lstAddresses
-            Dim objListener As New TcpListener(objAddress, intPort)
-            objListener.Start()
-            Console.WriteLine("SqlServer stand-in on " & objAddress.ToString() & ":" & intPort & ", data in " & strDataFolder)
-            Dim thr As New Thread(Sub() subAccept(objListener)) With {.IsBackground = True}
-            thr.Start()
-        Next
-        Thread.Sleep(Timeout.Infinite)
+        Dim objListener As New TcpListener(IPAddress.Loopback, intPort)
+        objListener.Start()
+        Console.WriteLine("SqlServer stand-in on 127.0.0.1:" & intPort & ", data in " & strDataFolder)
+        subAccept(objListener)
     End Sub
 
     Private Shared Sub subAccept(ByVal objListener As TcpListener)
@@ -31,7 +22,7 @@ Public Class ClsProgram
         Loop
     End Sub
 
-    ''' Turns T-SQL into SQLite: drops the pub./dbo. schema, (MAX) sizes and GO lines, N'' prefixes,
+    ''' Turns T-SQL into SQLite: drops the pub./dbo. schema, (MAX) sizes, SET statements, GO lines and N'' prefixes,
     ''' ends statements that start on a new line, and moves SELECT TOP n to LIMIT n.
     Public Shared Function funRewrite(ByVal strSql As String) As String
         Dim lstLit As New List(Of String)
@@ -41,6 +32,7 @@ Public Class ClsProgram
                                                                    End Function)
         str = Regex.Replace(str, "(?i)(\[pub\]|\bpub|\[dbo\]|\bdbo)\s*\.\s*", "")
         str = Regex.Replace(str, "(?i)\(\s*max\s*\)", "")
+        str = Regex.Replace(str, "(?i)(^|;)\s*SET\s[^;\n]*", "$1")
         str = Regex.Replace(str, "(?im)^\s*GO\s*$", ";")
         str = Regex.Replace(str, "(?im)(?<!;\s*)\n(?=\s*(CREATE|DROP|ALTER|INSERT|UPDATE|DELETE)\b)", ";" & vbLf)
         Dim strPattern = "(?i)\bSELECT(\s+DISTINCT)?\s+TOP\s*\(?\s*(\d+)\s*\)?"

@@ -162,7 +162,7 @@ Public Class ClsSession
 
     Private Sub subExecute(ByVal strSql As String, ByVal dicParams As Dictionary(Of String, Object), ByVal w As BinaryWriter)
         strSql = ClsProgram.funRewrite(strSql)
-        If Regex.IsMatch(strSql, "^\s*(SET\s|$)", RegexOptions.IgnoreCase) Then subDone(w, 0, 0, 0) : Return
+        If Regex.IsMatch(strSql, "^[\s;]*$") Then subDone(w, 0, 0, 0) : Return
         If objDb Is Nothing Then
             objDb = New SqliteConnection("Data Source=" & Path.Combine(ClsProgram.strDataFolder, strDatabase & ".db"))
             objDb.Open()
