@@ -28,6 +28,9 @@ Public Class ClsTestHost
         For Each strFile As String In Directory.GetFiles(Path.GetDirectoryName(funBin("src", "IndustryMain.exe")))
             File.Copy(strFile, Path.Combine(strDir, Path.GetFileName(strFile)))
         Next
+        ' Mono names another process after its binary: a copy of Mono's own named IndustryMain lets the
+        ' program's check for a second running instance see it, as it does on Windows.
+        File.Copy("/usr/bin/mono-sgen", Path.Combine(strDir, "IndustryMain"))
         Dim strCfg As String = Path.Combine(strDir, "IndustryMain.exe.config")
         File.WriteAllText(strCfg, File.ReadAllText(strCfg).Replace("key=""ZipMethod"" value=""3""", "key=""ZipMethod"" value=""" & intZipMethod & """"))
         Return strDir
@@ -95,11 +98,17 @@ Public Class ClsTestHost
         End Using
     End Function
 
-    Private Shared Sub subSendKeys(ByVal strWindowName As String, ByVal strKeys As String)
-        For Each strWindow As String In funXdo("search --name """ & strWindowName & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
-            funXdo("key --window " & strWindow & " " & strKeys)
+    ''' <summary>Sends the keys to each window whose name starts with strName; says whether there was one.</summary>
+    Private Shared Function funSendKeys(ByVal strName As String, ByVal strKeys As String) As Boolean
+        Dim bolFound As Boolean = False
+        For Each strWindow As String In funXdo("search --onlyvisible --name .").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            If funXdo("getwindowname " & strWindow).StartsWith(strName) Then
+                If strKeys <> "" Then funXdo("key --window " & strWindow & " " & strKeys)
+                bolFound = True
+            End If
         Next
-    End Sub
+        Return bolFound
+    End Function
 
     ''' <summary>
     ''' Starts IndustryMain.exe in strAppDir with the argument (none when Nothing). An action dialog
@@ -107,7 +116,7 @@ Public Class ClsTestHost
     ''' messages, one per line.
     ''' </summary>
     Public Shared Function funRun(ByVal strAppDir As String, ByVal strArg As String, Optional ByVal strDialogKeys As String = "Return") As String
-        Dim psi As New ProcessStartInfo("mono", "--trace=M:Microsoft.VisualBasic.Interaction:MsgBox """ & Path.Combine(strAppDir, "IndustryMain.exe") & """" & If(strArg Is Nothing, "", " """ & strArg & """"))
+        Dim psi As New ProcessStartInfo(Path.Combine(strAppDir, "IndustryMain"), "--trace=M:Microsoft.VisualBasic.Interaction:MsgBox """ & Path.Combine(strAppDir, "IndustryMain.exe") & """" & If(strArg Is Nothing, "", " """ & strArg & """"))
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
@@ -117,12 +126,9 @@ Public Class ClsTestHost
         Dim bolDialog As Boolean = False
         While Not prc.WaitForExit(700)
             If Now > dtmEnd Then prc.Kill() : Throw New TimeoutException(strArg)
-            If Not bolDialog AndAlso funXdo("search --name ""^انتخاب""") <> "" Then
-                Threading.Thread.Sleep(500)
-                subSendKeys("^انتخاب", strDialogKeys)
-                bolDialog = True
-            End If
-            subSendKeys("^IndustryMain$", "Return")
+            ' A dialog gets its keys once it has been shown for a while, and again while it stays.
+            bolDialog = funSendKeys("انتخاب", If(bolDialog, strDialogKeys, ""))
+            funSendKeys("IndustryMain" & vbLf, "Return")
         End While
         Dim strMessages As New List(Of String)
         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(taskOut.Result, "MsgBox \([^)]*\)\(\[STRING:0x[0-9a-f]+:(.*?)\], ", Text.RegularExpressions.RegexOptions.Singleline)

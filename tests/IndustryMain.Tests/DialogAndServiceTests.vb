@@ -3,20 +3,20 @@
 Public Class DialogAndServiceTests
     <Fact>
     Public Sub EachDialogReturnsTheChosenAction()
-        Dim frmClient As New FrmGetActionClient
-        AddHandler frmClient.Shown, Sub()
-                                        frmClient.rdbUpdateClientLocal.Checked = True
-                                        frmClient.btnOK.PerformClick()
-                                    End Sub
-        Assert.Equal(Windows.Forms.DialogResult.OK, frmClient.ShowDialog())
-        Assert.Equal(EnmUpdateAction.UpdateClientLocal, frmClient.getAction)
-        Dim frmServer As New FrmGetActionServer
-        AddHandler frmServer.Shown, Sub()
-                                        frmServer.rdbUpdateServerAllFiscalYearDBs.Checked = True
-                                        frmServer.btnOK.PerformClick()
-                                    End Sub
-        Assert.Equal(Windows.Forms.DialogResult.OK, frmServer.ShowDialog())
-        Assert.Equal(EnmUpdateAction.UpdateServerAllFiscalYearDBs, frmServer.getAction)
+        Using frmClient As New FrmGetActionClient, frmServer As New FrmGetActionServer
+            AddHandler frmClient.Shown, Sub()
+                                            frmClient.rdbUpdateClientLocal.Checked = True
+                                            frmClient.btnOK.PerformClick()
+                                        End Sub
+            Assert.Equal(Windows.Forms.DialogResult.OK, frmClient.ShowDialog())
+            Assert.Equal(EnmUpdateAction.UpdateClientLocal, frmClient.getAction)
+            AddHandler frmServer.Shown, Sub()
+                                            frmServer.rdbUpdateServerAllFiscalYearDBs.Checked = True
+                                            frmServer.btnOK.PerformClick()
+                                        End Sub
+            Assert.Equal(Windows.Forms.DialogResult.OK, frmServer.ShowDialog())
+            Assert.Equal(EnmUpdateAction.UpdateServerAllFiscalYearDBs, frmServer.getAction)
+        End Using
     End Sub
 
     <Fact>

@@ -115,7 +115,7 @@ Public Class JobTests
     End Sub
 
     <Theory>
-    <InlineData("End Return", "6")>
+    <InlineData("Down Down Down space Return", "6")>
     <InlineData("Escape", Nothing)>
     Public Sub FullServerUpdateHandsOnTheChosenScopeOrStopsOnCancel(ByVal strKeys As String, ByVal strAction As String)
         Dim strPackage As String = ClsTestHost.funMakePackage(strWork, "Standard", files, True)
