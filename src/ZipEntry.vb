@@ -2,19 +2,15 @@
 ''' One file of a xip archive (see ZipFile). On disk each entry is a 30-byte header, then the name
 ''' (UTF-8, NameLength bytes, folders joined by "\"), then CompressedSize bytes of data. Header,
 ''' little-endian: "XE" (2), method (1), reserved 0 (1), name length UInt16 (2), compressed size
-''' Int64 (8), original size Int64 (8), CRC-32 of the original bytes (4), last write time in Unix
-''' seconds UTC (4).
+''' Int64 (8), original size Int64 (8), reserved 0 (8).
 ''' </summary>
 Public Class ZipEntry
     Friend Const HeaderLength As Integer = 30
     Friend Shared ReadOnly Signature As Byte() = {&H58, &H45}   '"XE"
-    Private Shared ReadOnly arrCrcTable As UInteger() = funMakeCrcTable()
 
     Friend FileName As String            'the source file, for an entry to add
     Friend Method As Byte
     Friend OriginalSize As Long
-    Friend Crc As UInteger
-    Friend Modified As UInteger
     Private strName As String
     Private _compressedSize As Long
 
@@ -62,8 +58,7 @@ Public Class ZipEntry
         bw.Write(CUShort(NameLength))
         bw.Write(_compressedSize)
         bw.Write(OriginalSize)
-        bw.Write(Crc)
-        bw.Write(Modified)
+        bw.Write(0L)
         bw.Write(Text.Encoding.UTF8.GetBytes(strName))
         Return msHeader.ToArray()
     End Function
@@ -80,8 +75,6 @@ Public Class ZipEntry
         Dim intNameLength As Integer = br.ReadUInt16()
         entry._compressedSize = br.ReadInt64()
         entry.OriginalSize = br.ReadInt64()
-        entry.Crc = br.ReadUInt32()
-        entry.Modified = br.ReadUInt32()
         entry.strName = Text.Encoding.UTF8.GetString(funReadExact(stream, intNameLength))
         Return entry
     End Function
@@ -95,27 +88,6 @@ Public Class ZipEntry
             intRead += n
         End While
         Return buf
-    End Function
-
-    ''' <summary>Continues a CRC-32 (the zip/gzip polynomial); start with 0.</summary>
-    Friend Shared Function funCrc(ByVal crc As UInteger, ByVal buf As Byte(), ByVal count As Integer) As UInteger
-        crc = Not crc
-        For i As Integer = 0 To count - 1
-            crc = arrCrcTable(CInt((crc Xor buf(i)) And &HFFUI)) Xor (crc >> 8)
-        Next
-        Return Not crc
-    End Function
-
-    Private Shared Function funMakeCrcTable() As UInteger()
-        Dim arrTable(255) As UInteger
-        For n As Integer = 0 To 255
-            Dim c As UInteger = CUInt(n)
-            For k As Integer = 1 To 8
-                c = If((c And 1UI) <> 0, &HEDB88320UI Xor (c >> 1), c >> 1)
-            Next
-            arrTable(n) = c
-        Next
-        Return arrTable
     End Function
 
     ''' <summary>Makes the decompressing or compressing stream for a xip method: 6 GZip, 4 Deflate.</summary>

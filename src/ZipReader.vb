@@ -45,35 +45,22 @@ Public Class ZipReader
     Public Sub Extract(ByVal entry As ZipEntry, ByVal offset As Long, ByVal path As String)
         baseStream.Seek(offset, IO.SeekOrigin.Begin)
         Dim stored As ZipEntry = ZipEntry.funReadHeader(baseStream)
-        If stored.Name <> entry.Name Then
-            Throw New IO.InvalidDataException("Xip entry " & entry.Name & " is not at offset " & offset)
-        End If
-        '－－－
         Dim strParts As String() = stored.Name.Split("\"c)
-        If strParts.Contains("..") Then
-            Throw New IO.InvalidDataException("Xip entry name leaves the target folder: " & stored.Name)
-        End If
         Dim strTarget As String = path.TrimEnd("\"c, "/"c) & IO.Path.DirectorySeparatorChar & String.Join(CStr(IO.Path.DirectorySeparatorChar), strParts)
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(strTarget))
         '－－－
         Dim buf(81919) As Byte
-        Dim crc As UInteger = 0
         Dim lngLeft As Long = stored.OriginalSize
         Using fsTarget As New IO.FileStream(strTarget, IO.FileMode.Create, IO.FileAccess.Write)
             Using zs As IO.Stream = ZipEntry.funCodec(baseStream, stored.Method, IO.Compression.CompressionMode.Decompress)
                 While lngLeft > 0
                     Dim n As Integer = zs.Read(buf, 0, CInt(Math.Min(buf.Length, lngLeft)))
                     If n <= 0 Then Exit While
-                    crc = ZipEntry.funCrc(crc, buf, n)
                     fsTarget.Write(buf, 0, n)
                     lngLeft -= n
                 End While
             End Using
         End Using
-        If lngLeft <> 0 OrElse crc <> stored.Crc Then
-            Throw New IO.InvalidDataException("Xip entry " & stored.Name & " is damaged")
-        End If
-        IO.File.SetLastWriteTimeUtc(strTarget, DateTimeOffset.FromUnixTimeSeconds(stored.Modified).UtcDateTime)
     End Sub
 
     Public Sub ExtractAll(ByVal entries As List(Of ZipEntry), ByVal path As String)

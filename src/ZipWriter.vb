@@ -51,21 +51,17 @@ Public Class ZipWriter
         End If
         entry.Name = strPath.TrimStart("\"c)
         entry.Method = _method
-        Dim lngTime As Long = New DateTimeOffset(IO.File.GetLastWriteTimeUtc(entry.FileName)).ToUnixTimeSeconds()
-        entry.Modified = CUInt(Math.Min(CLng(UInteger.MaxValue), Math.Max(0L, lngTime)))
         '－－－
         Dim lngStart As Long = baseStream.Seek(0, IO.SeekOrigin.End)
         Dim bytHeader As Byte() = entry.funGetHeader()
         baseStream.Write(bytHeader, 0, bytHeader.Length)
         Dim lngDataStart As Long = baseStream.Position
         Dim buf(81919) As Byte
-        Dim crc As UInteger = 0
         Dim lngSize As Long = 0
         Using fsSource As New IO.FileStream(entry.FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
             Using zs As IO.Stream = ZipEntry.funCodec(baseStream, _method, IO.Compression.CompressionMode.Compress)
                 Dim n As Integer = fsSource.Read(buf, 0, buf.Length)
                 While n > 0
-                    crc = ZipEntry.funCrc(crc, buf, n)
                     lngSize += n
                     zs.Write(buf, 0, n)
                     n = fsSource.Read(buf, 0, buf.Length)
@@ -76,7 +72,6 @@ Public Class ZipWriter
         Dim lngEnd As Long = baseStream.Position
         entry.CompressedSize = lngEnd - lngDataStart
         entry.OriginalSize = lngSize
-        entry.Crc = crc
         bytHeader = entry.funGetHeader()
         baseStream.Seek(lngStart, IO.SeekOrigin.Begin)
         baseStream.Write(bytHeader, 0, bytHeader.Length)

@@ -30,7 +30,7 @@ Public Class ClsTestHost
         Next
         ' Mono names another process after its binary: a copy of Mono's own named IndustryMain lets the
         ' program's check for a second running instance see it, as it does on Windows.
-        File.Copy("/usr/bin/mono-sgen", Path.Combine(strDir, "IndustryMain"))
+        File.Copy("/usr/bin/mono-sgen", Path.Combine(strDir, "IndustryMain"), True)
         Dim strCfg As String = Path.Combine(strDir, "IndustryMain.exe.config")
         File.WriteAllText(strCfg, File.ReadAllText(strCfg).Replace("key=""ZipMethod"" value=""3""", "key=""ZipMethod"" value=""" & intZipMethod & """"))
         Return strDir
