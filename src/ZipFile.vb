@@ -18,7 +18,7 @@ Public Class ZipFile
         thisWriter.Method = method
         thisWriter.WriteSuperHeader(0, method)
         '－－－
-        Dim ndx As Integer = zipName.IndexOf(".")
+        Dim ndx As Integer = zipName.IndexOf(".", zipName.LastIndexOf("\") + 1)
         Dim nchar As Integer = zipName.LastIndexOf("\")
         thisReader = New ZipReader(baseStream, zipName.Substring(nchar, ndx - nchar))
         '－－－
@@ -32,7 +32,7 @@ Public Class ZipFile
         baseStream = New FileStream(zipName, FileMode.Open)
         thisWriter = New ZipWriter(baseStream)
         '－－－
-        Dim ndx As Integer = zipName.IndexOf(".")
+        Dim ndx As Integer = zipName.IndexOf(".", zipName.LastIndexOf("\") + 1)
         Dim nchar As Integer = zipName.LastIndexOf("\")
         thisReader = New ZipReader(baseStream, zipName.Substring(nchar, ndx - nchar))
         '－－－

@@ -1,12 +1,11 @@
 ''' <summary>
 ''' Xip Deflate (4) and Xip GZip (6): XipStrategy over ZipFile, ZipReader and ZipWriter.
-''' Paths use "\" as the program does (run with MONO_IOMAP=all); ZipFile takes the archive's
-''' name from between its last "\" and its first ".", so the folders here hold no dot.
+''' Paths use "\" as the program does (run with MONO_IOMAP=all).
 ''' </summary>
 Public Class XipStrategyTests
 
-    Private Shared Function funMakeRoot() As String
-        Dim strRoot As String = IO.Path.GetTempPath().TrimEnd("/"c, "\"c) & "\xiptest_" & Guid.NewGuid().ToString("N")
+    Private Shared Function funMakeRoot(Optional ByVal strFolder As String = "xiptest") As String
+        Dim strRoot As String = IO.Path.GetTempPath().TrimEnd("/"c, "\"c) & "\" & strFolder & "_" & Guid.NewGuid().ToString("N")
         IO.Directory.CreateDirectory(strRoot)
         Return strRoot
     End Function
@@ -35,10 +34,11 @@ Public Class XipStrategyTests
     End Sub
 
     <Theory>
-    <InlineData(EnmZipMethod.Deflate)>
-    <InlineData(EnmZipMethod.GZip)>
-    Public Sub ZipFolderContent_ThenUnzipToFolder_GivesTheSameFiles(ByVal method As EnmZipMethod)
-        Dim strRoot As String = funMakeRoot()
+    <InlineData(EnmZipMethod.Deflate, "xiptest")>
+    <InlineData(EnmZipMethod.GZip, "xiptest")>
+    <InlineData(EnmZipMethod.Deflate, "dot.w4")>
+    Public Sub ZipFolderContent_ThenUnzipToFolder_GivesTheSameFiles(ByVal method As EnmZipMethod, ByVal strFolder As String)
+        Dim strRoot As String = funMakeRoot(strFolder)
         Try
             Dim dicFiles = funMakeFiles(strRoot & "\src")
             Dim xip As New XipStrategy(method)
