@@ -73,7 +73,7 @@ DeleteDirectory:
 CopyFile:
 
         Try
-            My.Computer.FileSystem.CopyFile(strSourecFileName, strDescFileName, True)
+            My.Computer.FileSystem.CopyFile(strSourecFileName, strDescFileName, bolOverWrite)
 
         Catch ex As Exception
 

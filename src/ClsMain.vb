@@ -83,7 +83,7 @@ Public Class ClsMain
             ClsArgs.CompanyID = 2
             frm = New FrmGetActionClient
             If frm.ShowDialog() <> DialogResult.OK Then
-                Exit Sub
+                End
             End If
             ClsArgs.Action = frm.getAction
             frm.Close()
@@ -148,6 +148,8 @@ Public Class ClsMain
         Dim strZipFilePath As String = UnZipDir & "\" & "MainFiles.zip"
         If IO.File.Exists(strZipFilePath) Then
             ClsZipUtils.subTryUnzipToFolder(strZipFilePath, strTempFolderPath, ZipMethod)
+        Else
+            Throw New Exception("فایل بروز رسانی موجود نیست.")
         End If
 
         subMoveFolder_Recursive(strTempFolderPath, strTempFolderPath, strMainFolderPath)
@@ -223,6 +225,7 @@ Public Class ClsMain
         Dim ex2 As Exception
         If strSplit.Count < 5 Then
             IsWrongFile = True
+            Throw New Exception("فرمت نام فایل درست نمی باشد : " & strFileName)
         End If
 
         If strSplit(0).ToUpper <> "TS" Then
@@ -286,6 +289,7 @@ Public Class ClsMain
     Private Shared Function funDownloadUpdateFile() As String
 
         Dim btFileContent() As Byte = funGetFileContentFromDB(ServerUpdateFileName)
+        If btFileContent Is Nothing Then Throw New Exception("فایل بروز رسانی موجود نیست.")
         ClsIO.subWriteFileAllBytes(TS_UPDATES_FULL_PATH & "\" & ServerUpdateFileName, btFileContent)
         Return ServerUpdateFileName
 
@@ -407,6 +411,7 @@ Public Class ClsMain
             Try
                 ClsIO.subCopyFile(strFileFullName, strMainDirTrg & strFileFullName.Substring(strMainDirSrc.Length), True)
             Catch ex As Exception
+                Throw
             End Try
         Next
 

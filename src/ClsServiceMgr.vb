@@ -172,6 +172,7 @@ Public Class ClsServiceMgr
 
         While size > 0
             numRead = BinaryReader.Read(buffer, 0, buffer.Length)
+            If numRead = 0 Then fstream.Close() : Throw New EndOfStreamException()
             size -= numRead
             fstream.Write(buffer, 0, CInt(numRead))
         End While

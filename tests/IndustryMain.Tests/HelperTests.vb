@@ -60,4 +60,12 @@ Public Class HelperTests
         ClsGlobals.subCreateEmptyDirectory(strDir)
         Assert.Empty(Directory.GetFileSystemEntries(strDir))
     End Sub
+
+    <Fact>
+    Public Sub CopyFileWithoutOverwriteKeepsAnExistingTarget()
+        File.WriteAllText(Path.Combine(strDir, "new.txt"), "new")
+        File.WriteAllText(Path.Combine(strDir, "old.txt"), "old")
+        Assert.ThrowsAny(Of Exception)(Sub() ClsIO.subCopyFile(Path.Combine(strDir, "new.txt"), Path.Combine(strDir, "old.txt"), False))
+        Assert.Equal("old", File.ReadAllText(Path.Combine(strDir, "old.txt")))
+    End Sub
 End Class

@@ -38,12 +38,20 @@ Public Class JobTests
     <InlineData("name", "فرمت نام فایل درست نمی باشد")>
     <InlineData("edition", "فایل بروز رسانی مخصوص این نرم افزار نمی باشد")>
     <InlineData("licence", "خطا در بروزرسانی")>
+    <InlineData("no main files", "فایل بروز رسانی موجود نیست.")>
+    <InlineData("unwritable target", "خطا در كپي فايل")>
     Public Sub LocalUpdateIsRefusedAndLeavesTheFolderUnchanged(ByVal strCase As String, ByVal strMessage As String)
         Dim strPackage As String = ClsTestHost.funMakePackage(strWork, If(strCase = "edition", "Gold", "Standard"), files)
         Dim strBad As String = strPackage
         If strCase = "size" Then strBad = strPackage.Replace("_20261201_", "_20261201_1")
         If strCase = "name" Then strBad = Path.Combine(strWork, Path.GetFileName(strPackage).Replace("TS_UPDATE", "TS_PATCH"))
         If strCase = "licence" Then File.WriteAllBytes(Path.Combine(strApp, "ts_license.pkg"), New Byte(299) {})
+        If strCase = "unwritable target" Then Directory.CreateDirectory(Path.Combine(strApp, "Industry.txt"))
+        If strCase = "no main files" Then
+            Dim bytZip As Byte() = ClsTestHost.funZip(files)
+            File.WriteAllBytes(strPackage, bytZip)
+            strBad = Path.Combine(strWork, "TS_UPDATE_Standard_20261201_" & bytZip.Length & ".upd")
+        End If
         If strBad <> strPackage Then File.Move(strPackage, strBad)
         Dim strMessages As String = ClsTestHost.funRun(strApp, ClsTestHost.funArgs(EnmUpdateAction.UpdateClientLocal, strBad))
         Assert.StartsWith("خطا در بروزرسانی", strMessages)
@@ -82,11 +90,13 @@ Public Class JobTests
         Assert.Equal("فایل بروز رسانی مخصوص کلاینت موجود نیست", ClsTestHost.funRun(strApp, ClsTestHost.funArgs(EnmUpdateAction.UpdateClientRemote)))
     End Sub
 
-    <Fact>
-    Public Sub StartWithNoArgumentRunsTheChosenClientUpdate()
+    <Theory>
+    <InlineData("Return", SUCCESS, "new main")>
+    <InlineData("Escape", "", Nothing)>
+    Public Sub StartWithNoArgumentRunsTheChosenClientUpdateOrStopsOnCancel(ByVal strKeys As String, ByVal strMessage As String, ByVal strMain As String)
         ClsTestHost.subSetDbFile("ts_update_client.upd", ClsTestHost.funZip(files))
-        Assert.Equal(SUCCESS, ClsTestHost.funRun(strApp, Nothing, "Return"))
-        Assert.Equal("new main", funRead("Industry.txt"))
+        Assert.Equal(strMessage, ClsTestHost.funRun(strApp, Nothing, strKeys))
+        Assert.Equal(strMain, funRead("Industry.txt"))
     End Sub
 
     <Fact>
