@@ -85,6 +85,7 @@ Public Class ClsZipUtils
                 End If
             End If
         Next
+        Throw New Exception("خطا در باز کردن فایل فشرده : " & sourceFile)
 
     End Sub
 

@@ -200,6 +200,7 @@ Public Class JSharpStrategy
                     RdIn.close()
                 End Try
             Next
+            zf.close()
 
         Catch ex As Exception
             Throw New Exception("Error on Decompress >> " & ex.Message)
@@ -224,7 +225,7 @@ Public Class JSharpStrategy
                 Dim RdIn As InputStream = zf.getInputStream(ze)
                 Try
 
-                    If Not Directory.Exists(IO.Path.GetDirectoryName(targetFile)) Then
+                    If IO.Path.GetDirectoryName(targetFile) <> "" AndAlso Not Directory.Exists(IO.Path.GetDirectoryName(targetFile)) Then
                         Directory.CreateDirectory(IO.Path.GetDirectoryName(targetFile))
                     End If
 
@@ -251,6 +252,7 @@ Public Class JSharpStrategy
                     RdIn.close()
                 End Try
             Next
+            zf.close()
 
         Catch ex As Exception
             Throw New Exception("Error on Decompress >> " & ex.Message)

@@ -14,7 +14,7 @@ Public Class RarStrategy
         Dim strPath As String = My.Application.Info.DirectoryPath & "\wrar.exe"
         Dim Reg As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths")
         For Each Str As String In Reg.GetSubKeyNames()
-            If Str.Substring(0, 6).ToLower = "WinRar".ToLower Then
+            If Str.ToLower.StartsWith("WinRar".ToLower) Then
                 Dim RegRar As RegistryKey = Reg.OpenSubKey(Str)
                 If RegRar.GetValue("Path") IsNot Nothing Then strPath = RegRar.GetValue("Path") & "\WinRar.exe"
                 RegRar.Close()
@@ -59,10 +59,9 @@ Public Class RarStrategy
     ''' <param name="sourceFolder">the folder to compress (full path)</param>
     ''' <param name="targetFile">the output file (full path)</param>
     Public Sub subZipFolderContent(ByVal sourceFolder As String, ByVal targetFile As String) Implements IZipUtils.subZipFolderContent
-        ' Archives the folder's contents (\*.*) recursively. Unlike the other methods, this call
-        ' does not wait for the process, so the archive may still be incomplete when the method
-        ' returns.
-        Shell(funGetRarPath() + " -inul -ibak -o+ -ep -ep1 -ap -r -m1 a """ + targetFile + """ """ + sourceFolder + "\*.*""", AppWinStyle.MinimizedFocus)
+        ' Archives the folder's contents (\*.*) recursively, and waits for the process, so the
+        ' archive is complete when the method returns.
+        Shell(funGetRarPath() + " -inul -ibak -o+ -ep -ep1 -ap -r -m1 a """ + targetFile + """ """ + sourceFolder + "\*.*""", AppWinStyle.MinimizedFocus, True)
     End Sub
 #End Region
 

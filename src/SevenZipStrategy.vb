@@ -53,16 +53,17 @@ Public Class SevenZipStrategy
 
     Public Sub subUnzipToFile(ByVal sourceFile As String, ByVal targetFile As String) Implements IZipUtils.subUnzipToFile
         Dim strDir As String = My.Application.Info.DirectoryPath + "\temp_file_extract_dir"
+        If System.IO.Directory.Exists(strDir) Then System.IO.Directory.Delete(strDir, True)
         If (Not System.IO.Directory.Exists(strDir)) Then
             System.IO.Directory.CreateDirectory(strDir)
         End If
         Shell(funGetZipperFullPath() & " e -o""" & strDir & """ """ & sourceFile & """", AppWinStyle.Hide, True)
-        If File.Exists(targetFile) Then
-            File.Delete(targetFile)
-        End If
 
         Dim strs As String() = Directory.GetFiles(strDir)
         If (strs.Length > 0) Then
+            If File.Exists(targetFile) Then
+                File.Delete(targetFile)
+            End If
             File.Copy(strs(0), targetFile)
             System.GC.Collect()
             Try

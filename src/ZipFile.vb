@@ -19,7 +19,7 @@ Public Class ZipFile
         thisWriter.WriteSuperHeader(0, method)
         '－－－
         Dim ndx As Integer = zipName.IndexOf(".", zipName.LastIndexOf("\") + 1)
-        Dim nchar As Integer = zipName.LastIndexOf("\")
+        Dim nchar As Integer = zipName.LastIndexOf("\") + 1
         thisReader = New ZipReader(baseStream, zipName.Substring(nchar, ndx - nchar))
         '－－－
         zipEntries = thisReader.GetAllEntries()
@@ -33,7 +33,7 @@ Public Class ZipFile
         thisWriter = New ZipWriter(baseStream)
         '－－－
         Dim ndx As Integer = zipName.IndexOf(".", zipName.LastIndexOf("\") + 1)
-        Dim nchar As Integer = zipName.LastIndexOf("\")
+        Dim nchar As Integer = zipName.LastIndexOf("\") + 1
         thisReader = New ZipReader(baseStream, zipName.Substring(nchar, ndx - nchar))
         '－－－
         zipEntries = thisReader.GetAllEntries()

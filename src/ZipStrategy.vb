@@ -28,6 +28,8 @@ Public Class ZipStrategy
                 bolComplete = True
                 '－－－
             Catch ex As Exception
+                bolIsTimeOut = Now.Subtract(dtmStart).TotalSeconds > intTimeOutSecond
+                System.Threading.Thread.Sleep(100)
             End Try
             '－－－
             If bolIsTimeOut Then

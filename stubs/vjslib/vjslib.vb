@@ -111,6 +111,10 @@ Namespace Global.java.util.zip
             Return New java.io.InputStream(ze.objEntry.Open())
         End Function
 
+        Public Sub close()
+            objZip.Dispose()
+        End Sub
+
         Private Class ListEnumeration
             Implements Enumeration
             Private objEnum As IEnumerator(Of Object)

@@ -56,15 +56,17 @@ Public Class XipStrategyTests
     End Sub
 
     <Theory>
-    <InlineData(EnmZipMethod.Deflate)>
-    <InlineData(EnmZipMethod.GZip)>
-    Public Sub ZipFile_ThenUnzipToFile_GivesTheSameBytes(ByVal method As EnmZipMethod)
+    <InlineData(EnmZipMethod.Deflate, "\")>
+    <InlineData(EnmZipMethod.GZip, "\")>
+    <InlineData(EnmZipMethod.Deflate, "/")>
+    Public Sub ZipFile_ThenUnzipToFile_GivesTheSameBytes(ByVal method As EnmZipMethod, ByVal strSeparator As String)
         Dim strRoot As String = funMakeRoot()
         Try
             Dim bytData As Byte() = funMakeFiles(strRoot & "\src")("sub\b.bin")
             Dim xip As New XipStrategy(method)
-            xip.subZipFile(strRoot & "\src\sub\b.bin", strRoot & "\one.xip")
-            xip.subUnzipToFile(strRoot & "\one.xip", strRoot & "\back.bin")
+            Dim strArchive As String = (strRoot & "\one.xip").Replace("\", strSeparator)    '"/": a path with no backslash
+            xip.subZipFile(strRoot & "\src\sub\b.bin", strArchive)
+            xip.subUnzipToFile(strArchive, strRoot & "\back.bin")
             Assert.Equal(bytData, IO.File.ReadAllBytes(strRoot & "\back.bin"))
         Finally
             IO.Directory.Delete(strRoot, True)
