@@ -139,7 +139,7 @@ Public Class ClsMain
         ClsIO.subDeleteDirectory(UnZipDir)
         ClsIO.subCreateDirectory(UnZipDir)
 
-        ZipMethod = CType(New ClsSetting().getIntegerValue(EnmSettings.ZipMethod, 3), EnmZipMethod)
+        ZipMethod = CType(New ClsSetting().getIntegerValue(EnmSettings.ZipMethod, EnmZipMethod.Zip), EnmZipMethod)
         ClsZipUtils.subTryUnzipToFolder(TS_UPDATES_FULL_PATH & "\" & strUpdateFileName, UnZipDir, ZipMethod)
 
         frmSplash.Refresh()
@@ -186,7 +186,7 @@ Public Class ClsMain
         ClsIO.subWriteFileAllBytes(TempClientZippedDir & "\" & ClientUpdateFileName, btClientUpdate)
 
         Dim Settings As New ClsSetting
-        Dim ZipMethod As EnmZipMethod = CType(Settings.getIntegerValue(EnmSettings.ZipMethod, 3), EnmZipMethod)
+        Dim ZipMethod As EnmZipMethod = CType(Settings.getIntegerValue(EnmSettings.ZipMethod, EnmZipMethod.Zip), EnmZipMethod)
 
         ClsZipUtils.subTryUnzipToFolder(TempClientZippedDir & "\" & ClientUpdateFileName, TempClientExtractedDir, ZipMethod)
         subMoveFolder_Recursive(TempClientExtractedDir, TempClientExtractedDir, My.Application.Info.DirectoryPath)
@@ -355,7 +355,7 @@ Public Class ClsMain
         ClsIO.subDeleteDirectory(UnZipDir)
         ClsIO.subCreateDirectory(UnZipDir)
 
-        Dim ZipMethod As EnmZipMethod = CType(New ClsSetting().getIntegerValue(EnmSettings.ZipMethod, 3), EnmZipMethod)
+        Dim ZipMethod As EnmZipMethod = CType(New ClsSetting().getIntegerValue(EnmSettings.ZipMethod, EnmZipMethod.Zip), EnmZipMethod)
 
         ClsZipUtils.subTryUnzipToFolder(TS_UPDATES_FULL_PATH & "\" & strUpdateFileName, UnZipDir, ZipMethod)
         frmSplash.Refresh()

@@ -3,7 +3,7 @@ Imports System.Collections.Generic
 Public Class XipStrategy
     Implements IZipUtils
     Private archive As ZipFile = Nothing
-    Private _method As Byte = 6
+    Private _method As Byte = EnmZipMethod.GZip
 
 
     Private Sub New()

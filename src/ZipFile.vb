@@ -50,7 +50,7 @@ Public Class ZipFile
         For i As Integer = 0 To index - 1 - 1
             Dim thisEntry As ZipEntry = zipEntries(i)
             '－－－
-            _Offset = _Offset + (30 + thisEntry.NameLength + thisEntry.CompressedSize)
+            _Offset = _Offset + (ZipEntry.HeaderLength + thisEntry.NameLength + thisEntry.CompressedSize)
             '－－－
         Next
         Return _Offset
@@ -128,11 +128,11 @@ Public Class ZipFile
         'find start offset from index
         '－－－
         While i < index
-            _Offset = _Offset + (30 + zipEntries(i).NameLength + zipEntries(i).CompressedSize)
+            _Offset = _Offset + (ZipEntry.HeaderLength + zipEntries(i).NameLength + zipEntries(i).CompressedSize)
             i = i + 1
         End While
         Dim thisEntry As ZipEntry = zipEntries(index)
-        Dim compressedLength As Long = 30 + thisEntry.NameLength + thisEntry.CompressedSize
+        Dim compressedLength As Long = ZipEntry.HeaderLength + thisEntry.NameLength + thisEntry.CompressedSize
         baseStream.Seek(_Offset + compressedLength, SeekOrigin.Begin)
         '－－－
         Dim remainLength As Long = baseStream.Length - compressedLength - _Offset
@@ -157,7 +157,7 @@ Public Class ZipFile
         Dim _Offset As Long = 3
         '－－－
         While i < index
-            _Offset = _Offset + (30 + zipEntries(i).NameLength + zipEntries(i).CompressedSize)
+            _Offset = _Offset + (ZipEntry.HeaderLength + zipEntries(i).NameLength + zipEntries(i).CompressedSize)
             i = i + 1
         End While
         thisWriter.Remove(_Offset, zipEntries(index))
