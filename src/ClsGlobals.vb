@@ -102,6 +102,6 @@ Public Class ClsGlobals
         IO.Directory.CreateDirectory(path)
     End Sub
 
-    Public Shared Sub subAddLine(ByVal p1 As String)
+    Public Shared Sub subAddLine(ByVal strLine As String)
     End Sub
 End Class

@@ -20,11 +20,11 @@ Partial Public Class ClsSecurity
 
         Dim objMD5 As System.Security.Cryptography.MD5CryptoServiceProvider = Nothing
         Dim objSHA1 As System.Security.Cryptography.SHA1CryptoServiceProvider = Nothing
-        Dim objSHA256 As System.Security.Cryptography.SHA384Managed = Nothing
+        Dim objSHA384 As System.Security.Cryptography.SHA384Managed = Nothing
         Dim objSHA512 As System.Security.Cryptography.SHA512Managed = Nothing
         objMD5 = New System.Security.Cryptography.MD5CryptoServiceProvider
         objSHA1 = New System.Security.Cryptography.SHA1CryptoServiceProvider
-        objSHA256 = New System.Security.Cryptography.SHA384Managed
+        objSHA384 = New System.Security.Cryptography.SHA384Managed
         objSHA512 = New System.Security.Cryptography.SHA512Managed
 
         c = objMD5.ComputeHash(bytTarget)
@@ -38,7 +38,7 @@ Partial Public Class ClsSecurity
         For k As Integer = 0 To c.Length - 1
             bAll(i + k) = c(k)
         Next
-        c = objSHA256.ComputeHash(bytTarget)
+        c = objSHA384.ComputeHash(bytTarget)
         i = bAll.Length
         ReDim Preserve bAll(bAll.Length + c.Length - 1)
         For k As Integer = 0 To c.Length - 1
@@ -57,13 +57,13 @@ Partial Public Class ClsSecurity
 
     Public Shared Function funEncryptBinFile(ByVal SourceFile As String, ByVal TargetFile As String) As Boolean
 
-        Return subReverseFile(SourceFile, TargetFile)
+        Return funReverseFile(SourceFile, TargetFile)
 
     End Function
 
     Public Shared Function funDecryptBinFile(ByVal SourceFile As String, ByVal TargetFile As String) As Boolean
 
-        Return subReverseFile(SourceFile, TargetFile)
+        Return funReverseFile(SourceFile, TargetFile)
 
     End Function
 
@@ -247,7 +247,7 @@ Partial Public Class ClsSecurity
 
 #Region " Private Shared Functions "
 
-    Private Shared Function subReverseFile(ByVal strSourceFile As String, ByVal strTargetFile As String) As Boolean
+    Private Shared Function funReverseFile(ByVal strSourceFile As String, ByVal strTargetFile As String) As Boolean
 
         Try
             Dim fsSourceFile As System.IO.FileStream
@@ -275,10 +275,10 @@ Partial Public Class ClsSecurity
             fsSourceFile.Close()
             fsTargetFile.Close()
 
-            subReverseFile = True
+            funReverseFile = True
 
         Catch ex As Exception
-            subReverseFile = False
+            funReverseFile = False
         End Try
 
     End Function

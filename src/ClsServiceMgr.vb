@@ -27,14 +27,14 @@ Public Class ClsServiceMgr
     ''' </summary>
     Public Function funGetServerInfo(ByVal ServerName As String, ByVal PortNumber As Integer) As StcServerInfo
         Dim StcServerInfo As New StcServerInfo
-        Dim XXTempFile As String = ".\temp\x_temp0000.txt"
+        Dim TempFile As String = ".\temp\x_temp0000.txt"
         Try
 
             subOpenSocketEx(ServerName, PortNumber)
             funSendRequest(EnmRequest.ServerInfo)
 
-            funReceiveFile(XXTempFile)
-            Dim Data = ClsSecurity.funDecryptTextFile(XXTempFile)
+            funReceiveFile(TempFile)
+            Dim Data = ClsSecurity.funDecryptTextFile(TempFile)
 
             If Data <> "" Then
                 ' At least three fields are needed. For example, "SRV\SQLEXPRESS<tab>sa<tab>pw"
@@ -57,7 +57,7 @@ Public Class ClsServiceMgr
                 subCloseSocket()
             Catch ex As Exception
             End Try
-            If File.Exists(XXTempFile) Then File.Delete(XXTempFile)
+            If File.Exists(TempFile) Then File.Delete(TempFile)
         End Try
         Return StcServerInfo
     End Function
@@ -270,19 +270,19 @@ Public Class ClsServiceMgr
         End Try
     End Sub
     Private Function funGetIPList() As List(Of IPAddress)
-        Dim nullIP As IPAddress = New IPAddress(New Byte() {127, 0, 0, 1})
+        Dim loopbackIP As IPAddress = IPAddress.Loopback
         Dim AddressList() As IPAddress = Dns.GetHostAddresses(My.Computer.Name)
         Dim NewList As New List(Of IPAddress)
-        Dim IsNullIP As Boolean = False
+        Dim IsLoopbackIP As Boolean = False
         For Each Address As IPAddress In AddressList
             NewList.Add(Address)
-            If Address.ToString = nullIP.ToString Then
-                IsNullIP = True
+            If Address.ToString = loopbackIP.ToString Then
+                IsLoopbackIP = True
             End If
         Next
 
-        If Not IsNullIP Then
-            NewList.Add(nullIP)
+        If Not IsLoopbackIP Then
+            NewList.Add(loopbackIP)
         End If
 
         Return NewList
