@@ -73,7 +73,7 @@ Public Class ClsGlobals
         If IO.File.Exists(MRU_File) Then
             strTemp = System.IO.File.ReadAllText(MRU_File)
 
-            Dim ss() As String = strTemp.Split(CType("@", Char))
+            Dim ss() As String = strTemp.Split("@"c)
             Dim i As Integer = 0
 
             Try

@@ -214,7 +214,6 @@ Public Class ClsMain
 
         Dim strFileName As String
         strFileName = System.IO.Path.GetFileNameWithoutExtension(FileFullName.Replace("-", "_"))
-        IsWrongFile = False
 
         If Not strFileName.Contains("_") Then
             IsWrongFile = True
@@ -222,7 +221,6 @@ Public Class ClsMain
 
         Dim strSplit() As String = strFileName.Split("_")
         Dim FileLength As Long = 0
-        Dim ex2 As Exception
         If strSplit.Count < 5 Then
             IsWrongFile = True
             Throw New Exception("فرمت نام فایل درست نمی باشد : " & strFileName)
@@ -238,11 +236,9 @@ Public Class ClsMain
 
         If IsWrongFile Then Throw New Exception("فرمت نام فایل درست نمی باشد : " & strFileName)
 
-        FileLength = 0
-
         Try
             FileLength = Convert.ToUInt32(strSplit(4))
-        Catch ex2
+        Catch ex As Exception
             IsWrongFile = True
         End Try
 

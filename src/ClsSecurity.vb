@@ -135,14 +135,10 @@ Partial Public Class ClsSecurity
 
     Public Shared Function funEncryptText(ByVal str As String) As String
         Try
-            Dim a() As Byte = New Byte(str.Length - 1) {}
-            a = New System.Text.ASCIIEncoding().GetBytes(str)
+            Dim a() As Byte = New System.Text.ASCIIEncoding().GetBytes(str)
             Array.Reverse(a)
-            Dim b As Byte
             For i As Integer = 0 To a.Length - 1
-                b = a(i)
-                b = b Xor 100
-                a(i) = b
+                a(i) = a(i) Xor 100
             Next
 
             Return New System.Text.ASCIIEncoding().GetString(a)
@@ -160,7 +156,7 @@ Partial Public Class ClsSecurity
         Dim cryptoProvider As Security.Cryptography.SymmetricAlgorithm = SymmetricAlgorithm.Create(ENCRYPT_ALGORITHM)
 
         Dim bHash As Byte() = funGetHashCode(HASH_KEY)
-        Dim decrStr As [String] = [String].Empty
+        Dim decrStr As String = String.Empty
 
         key = New Byte(cryptoProvider.Key.Length - 1) {}
         Dim k0 As Int16
@@ -208,7 +204,7 @@ Partial Public Class ClsSecurity
         Dim cryptoProvider As Security.Cryptography.SymmetricAlgorithm = SymmetricAlgorithm.Create(ENCRYPT_ALGORITHM)
 
         Dim bHash As Byte() = funGetHashCode(HASH_KEY)
-        Dim decrStr As [String] = [String].Empty
+        Dim decrStr As String = String.Empty
 
         key = New Byte(cryptoProvider.Key.Length - 1) {}
         Dim k0 As Int16
@@ -253,7 +249,6 @@ Partial Public Class ClsSecurity
             Dim fsSourceFile As System.IO.FileStream
             Dim fsTargetFile As System.IO.FileStream
             Dim bData As Byte()
-            Dim b As Byte
             Dim i As Integer
 
             fsSourceFile = New FileStream(strSourceFile, FileMode.Open, FileAccess.Read)
@@ -264,9 +259,7 @@ Partial Public Class ClsSecurity
             Array.Reverse(bData)
 
             For i = 0 To bData.Length - 1
-                b = bData(i)
-                b = b Xor &H64
-                bData(i) = b
+                bData(i) = bData(i) Xor &H64
             Next
 
             fsSourceFile.Position = 0

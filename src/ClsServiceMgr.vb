@@ -218,12 +218,11 @@ Public Class ClsServiceMgr
             Throw New Exception("خطا در ایجاد سوکت طرف کلاینت " & ex.Message)
         End Try
 
-        Dim ip As String = ServerName
         Try
             TcpClient.SendTimeout = 3000
-            TcpClient.Connect(ip, PortNumber)
+            TcpClient.Connect(ServerName, PortNumber)
         Catch ex As Exception
-            Throw New Exception("خطا در اتصال به سوکت - " & ip)
+            Throw New Exception("خطا در اتصال به سوکت - " & ServerName)
         End Try
 
         Try

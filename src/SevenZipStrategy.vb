@@ -75,11 +75,10 @@ Public Class SevenZipStrategy
     End Sub
 
     Public Sub subUnzipToFolder(ByVal sourceFile As String, ByVal targetFolder As String) Implements IZipUtils.subUnzipToFolder
-        Dim strFolder As String = targetFolder
-        If (Not System.IO.Directory.Exists(strFolder)) Then
-            System.IO.Directory.CreateDirectory(strFolder)
+        If (Not System.IO.Directory.Exists(targetFolder)) Then
+            System.IO.Directory.CreateDirectory(targetFolder)
         End If
-        Shell(funGetZipperFullPath() & " x -o""" & strFolder & """ """ & sourceFile & """", AppWinStyle.Hide, True)
+        Shell(funGetZipperFullPath() & " x -o""" & targetFolder & """ """ & sourceFile & """", AppWinStyle.Hide, True)
     End Sub
 
     Private Function funGetZipperFullPath() As String
