@@ -1,5 +1,5 @@
 Imports System.Drawing
-#Region " 核心数据库连接结构 "
+#Region " Connection Info Structure "
 ''' <summary>
 ''' Holds what is needed to reach the main database server, plus the company and branch the
 ''' connection belongs to.
@@ -9,13 +9,13 @@ Public Structure StcConnectionInfo
     Public SqlInstance As String
     Public SqlUserName As String
     Public SqlPassword As String
-    Public CompanyName As String       '公司全称
-    Public BranchID As String          '分店全称
+    Public CompanyName As String       'company part of the database names
+    Public BranchID As String          'branch part of the database names
     Public PortNumber As Long
 End Structure
 #End Region
 
-#Region " 备份数据库信息结构 "
+#Region " Server Info Structure "
 ''' <summary>
 ''' Unlike StcConnectionInfo, it has no server name or port, only the instance and its login.
 ''' </summary>

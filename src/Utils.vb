@@ -1,7 +1,7 @@
 Imports java.util.zip
 Imports System.Data.OleDb
 
-#Region " 对称密钥加密接口 "
+#Region " Symmetric Encryption Interface "
 ''' <summary>
 ''' Symmetric contract: funDecrypt is expected to take the bytes funEncrypt returned and give
 ''' back the original source bytes.
@@ -12,7 +12,7 @@ Public Interface IEncryptionUtils
 End Interface
 #End Region
 
-#Region " 非对称密钥加密接口 "
+#Region " Asymmetric Encryption Interface "
 ''' <summary>
 ''' Inherits funEncrypt and funDecrypt, so an asymmetric implementation must also serve wherever
 ''' IEncryptionUtils is expected.
@@ -30,7 +30,7 @@ Public Interface IAsymmetricEncryptionUtils
 End Interface
 #End Region
 
-#Region " 数据压缩接口 "
+#Region " Compression Interface "
 Public Interface IZipUtils
     Sub subZipFile(ByVal sourceFile As String, ByVal targetFile As String)
     Sub subZipFolder(ByVal sourceFolder As String, ByVal targetFile As String)
